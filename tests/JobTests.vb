@@ -143,7 +143,7 @@ Public Class JobTests
     Public Sub PagerShowsTheSecondPage()
         Dim web = List("FrmVoucher.aspx", "GroupNo=GP")
         Assert.Equal(20, web.GridRows().Count)
-        Dim target As String = Regex.Match(web.Html, "__doPostBack\('([^']*)',''\)"">2<").Groups(1).Value
+        Dim target As String = Regex.Match(Net.WebUtility.HtmlDecode(web.Html), "__doPostBack\('([^']*)',''\)"">2<").Groups(1).Value
         web.PostBack(Fields("__EVENTTARGET", target))
         Assert.Equal(5, web.GridRows().Count)
     End Sub
@@ -162,7 +162,7 @@ Public Class JobTests
     End Function
 
     Private Shared Function Numbers(ByVal page As String, ByVal group As String, ByVal box As String) As String()
-        Return List(page, "GroupNo=" & group).GridRows().Select(Function(r) WebClient.Attr(WebClient.Input(r, box), "value")).ToArray()
+        Return List(page, "GroupNo=" & group).GridRows().Select(Function(r) If(WebClient.Attr(WebClient.Input(r, box), "value"), "")).ToArray()
     End Function
 
     <Fact>

@@ -54,9 +54,9 @@ Public Class WebClient
         Return Regex.Matches(row, "<td\b[^>]*>(.*?)</td>", RegexOptions.Singleline).Cast(Of Match).Select(Function(c) c.Groups(1).Value).ToArray()
     End Function
 
-    ''' <summary>The input tag in html (a page or a row) whose id ends in idEnd.</summary>
-    Public Shared Function Input(ByVal html As String, ByVal idEnd As String) As String
-        Return Regex.Match(html, "<input\b[^>]*id=""[^""]*" & idEnd & """[^>]*>").Value
+    ''' <summary>The input tag in html (a page or a row) whose id holds this name (Mono adds a suffix in grids).</summary>
+    Public Shared Function Input(ByVal html As String, ByVal id As String) As String
+        Return Regex.Match(html, "<input\b[^>]*id=""([^""]*_)?" & id & "(_\d+)?""[^>]*>").Value
     End Function
 
     ''' <summary>The text of the element with this id.</summary>
