@@ -16,8 +16,7 @@ pids=()
 
 build() {
     for p in src/UIVoucherWeb.vbproj stubs/SignIn/SignIn.vbproj stubs/Reports/Reports.vbproj stubs/SqlServer/SqlServer.vbproj; do
-        dotnet build -nologo -v q "$top/$p" | grep -E "error|Build succeeded" || true
-        [ "${PIPESTATUS[0]}" = 0 ] || { echo "build of $p failed"; exit 1; }
+        out=$(dotnet build -nologo -v q "$top/$p" 2>&1) || { echo "$out"; echo "build of $p failed"; exit 1; }
     done
 }
 
