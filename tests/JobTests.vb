@@ -27,6 +27,11 @@ Public Class JobTests
         Return Regex.Unescape(Regex.Match(web.Html, "alert\('(.*?)'\)").Groups(1).Value)
     End Function
 
+    ''' <summary>The address a query button's script loads into the report frame.</summary>
+    Private Shared Function ReportFrameUrl(ByVal web As WebClient) As String
+        Return Regex.Unescape(Regex.Match(web.Html, "parent\.frames\['PrintDetail'\]\.location='([^']*)'").Groups(1).Value)
+    End Function
+
     <Fact>
     Public Sub MenuEntryOpensTheQueryFrameOrRefuses()
         Dim web As New WebClient
@@ -79,7 +84,7 @@ Public Class JobTests
         Dim web As New WebClient
         web.Open("/UI.Voucher.Web/FrmFindData.aspx?" & query)
         web.PostBack(Fields("TBBDate", Y & "/1/1", "TBEDate", Y & "/12/31", "TBGroupNo", "G1", "DDLPlan", Y & ":P01"), "BtnPrint")
-        Dim src As String = Regex.Unescape(Regex.Match(web.Html, "parent\.frames\['PrintDetail'\]\.location='([^']*)'").Groups(1).Value)
+        Dim src As String = ReportFrameUrl(web)
         Assert.StartsWith("../Reports/OpenReport.aspx?_src=../UI.Voucher.Web/" & page & "?abc=2&AcmYear=" & Y & "&BDate=" & Today.Year & "/01/01&", src)
         Assert.Contains("&OulYear=" & Y & "&OulCode=&PlanCode=P01&", src)
         web.Open(src)
@@ -92,7 +97,7 @@ Public Class JobTests
         Dim web As New WebClient
         web.Open("/UI.Voucher.Web/FrmFindData.aspx?MenuID=1")
         web.PostBack(Fields("TBBDate", Y & "/3/1", "TBEDate", Y & "/3/31"), "BtnPrint")
-        web.Open(Regex.Unescape(Regex.Match(web.Html, "location='([^']*)'").Groups(1).Value))
+        web.Open(ReportFrameUrl(web))
         Dim rows = web.GridRows()
         Assert.Equal({"T3"}, web.WordNums())
         Assert.Equal(Y & "/03/03", WebClient.Cells(rows(0))(1))

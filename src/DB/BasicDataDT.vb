@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 Namespace Global.DB.BasicData.DAT
     ''' <summary>
     ''' 基本資料: teams and departments as Code, Name tables for dropdowns. The arguments whose
@@ -9,14 +7,14 @@ Namespace Global.DB.BasicData.DAT
         Public Shared Function GetTeamDT(Optional ByVal parOption1 As Object = Nothing, Optional ByVal parOption2 As Object = Nothing,
                                          Optional ByVal parOption3 As Object = Nothing, Optional ByVal parOption4 As Object = Nothing,
                                          Optional ByVal parOption5 As Object = Nothing, Optional ByVal parOption6 As Object = Nothing) As DataTable
-            Return ToolsFun.MsDbFun.GetDbTable(New SqlCommand("SELECT temTeamNo AS Code, temTeamName AS Name FROM codTeam ORDER BY temTeamNo"), Nothing, Nothing, -1)
+            Return ToolsFun.MsDbFun.GetDbTable("SELECT temTeamNo AS Code, temTeamName AS Name FROM codTeam ORDER BY temTeamNo", Nothing, Nothing, Nothing, -1)
         End Function
 
         Public Shared Function GetDepDT(Optional ByVal parOption1 As Object = Nothing, Optional ByVal parOption2 As Object = Nothing,
                                         Optional ByVal parOption3 As Object = Nothing, Optional ByVal parOption4 As Object = Nothing,
                                         Optional ByVal parOption5 As Integer = 0, Optional ByVal parOption6 As Boolean = False,
                                         Optional ByVal parOption7 As Object = Nothing, Optional ByVal parOption8 As Object = Nothing) As DataTable
-            Return ToolsFun.MsDbFun.GetDbTable(New SqlCommand("SELECT dptCode AS Code, dptName AS Name FROM codDepartName ORDER BY dptCode"), Nothing, Nothing, -1)
+            Return ToolsFun.MsDbFun.GetDbTable("SELECT dptCode AS Code, dptName AS Name FROM codDepartName ORDER BY dptCode", Nothing, Nothing, Nothing, -1)
         End Function
     End Class
 End Namespace

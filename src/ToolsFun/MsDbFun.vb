@@ -46,7 +46,7 @@ Namespace Global.ToolsFun
         End Function
 
         ''' <summary>
-        ''' Runs parCmd on its own connection (and transaction) and returns the first value of the
+        ''' Runs parCmd on its connection (and transaction) and returns the first value of the
         ''' first row, Nothing when there is none or it is NULL.
         ''' </summary>
         Public Shared Function GetDbVal(ByVal parCmd As SqlCommand, ByVal parOption1 As Object, ByVal parOption2 As Object, ByVal parOption3 As Integer) As Object
