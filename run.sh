@@ -52,6 +52,7 @@ http {
     client_body_temp_path $run/nginx; fastcgi_temp_path $run/nginx; proxy_temp_path $run/nginx;
     server {
         listen 127.0.0.1:$HTTP_PORT;
+        charset utf-8;
         location / {
             include /etc/nginx/fastcgi_params;
             fastcgi_param PATH_INFO "";

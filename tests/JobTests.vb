@@ -41,6 +41,7 @@ Public Class JobTests
         For Each query In {"?MenuID=99", ""}
             web.Open("/UI.Voucher.Web/Default.aspx" & query)
             Assert.Contains(NoRight, web.Html)
+            Assert.Equal("text/html; charset=utf-8", web.ContentType)
             Assert.DoesNotContain("<frame", web.Html)
         Next
     End Sub
@@ -53,6 +54,7 @@ Public Class JobTests
         Assert.Contains("name=""PrintDetail""", web.Html)
         web.Open("/UI.Voucher.Web/FrmGBA2Default.aspx?MenuID=99")
         Assert.Contains(NoRight, web.Html)
+        Assert.Equal("text/html; charset=utf-8", web.ContentType)
         Assert.DoesNotContain("<frame", web.Html)
     End Sub
 

@@ -12,6 +12,7 @@ Public Class WebClient
     Private ReadOnly client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer})
     Public Url As String
     Public Html As String
+    Public ContentType As String
 
     ''' <summary>Opens a path under the site (redirects followed) and returns its HTML.</summary>
     Public Function Open(ByVal path As String) As String
@@ -79,6 +80,7 @@ Public Class WebClient
     Private Function Keep(ByVal response As HttpResponseMessage) As String
         Url = response.RequestMessage.RequestUri.ToString()
         Html = response.Content.ReadAsStringAsync().Result
+        ContentType = response.Content.Headers.ContentType?.ToString()
         Return Html
     End Function
 End Class
