@@ -32,6 +32,13 @@ Public Class JobTests
         Return Regex.Unescape(Regex.Match(web.Html, "parent\.frames\['PrintDetail'\]\.location='([^']*)'").Groups(1).Value)
     End Function
 
+    ''' <summary>The menu refused: only the alert, in UTF-8 that a browser reads as such, and no frames.</summary>
+    Private Shared Sub AssertRefused(ByVal web As WebClient)
+        Assert.Contains(NoRight, web.Html)
+        Assert.Equal("text/html; charset=utf-8", web.ContentType)
+        Assert.DoesNotContain("<frame", web.Html)
+    End Sub
+
     <Fact>
     Public Sub MenuEntryOpensTheQueryFrameOrRefuses()
         Dim web As New WebClient
@@ -40,9 +47,7 @@ Public Class JobTests
         Assert.Contains("name=""PrintDetail""", web.Html)
         For Each query In {"?MenuID=99", ""}
             web.Open("/UI.Voucher.Web/Default.aspx" & query)
-            Assert.Contains(NoRight, web.Html)
-            Assert.Equal("text/html; charset=utf-8", web.ContentType)
-            Assert.DoesNotContain("<frame", web.Html)
+            AssertRefused(web)
         Next
     End Sub
 
@@ -53,9 +58,7 @@ Public Class JobTests
         Assert.Contains("src=""FrmFindData.aspx?MenuID=2&TargetPage=FrmGBA2Voucher.aspx""", web.Html)
         Assert.Contains("name=""PrintDetail""", web.Html)
         web.Open("/UI.Voucher.Web/FrmGBA2Default.aspx?MenuID=99")
-        Assert.Contains(NoRight, web.Html)
-        Assert.Equal("text/html; charset=utf-8", web.ContentType)
-        Assert.DoesNotContain("<frame", web.Html)
+        AssertRefused(web)
     End Sub
 
     <Fact>
