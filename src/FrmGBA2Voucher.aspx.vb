@@ -183,7 +183,7 @@ Public Class FrmGBA2Voucher
             SQL = SQL & " And IsNull(P.acpGroupNo,'') = @parGroupNo "
         End If
         If (parAcmWordNum <> Nothing) Then
-            SQL += " And  IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum),M.acmWordNum) =@parAcmWordNum"
+            SQL += " And  IsNull(IsNull(NULLIF(M.acmTopWordNum,''), NULLIF(M.acmSourWordNum,'')),M.acmWordNum) =@parAcmWordNum"
         End If
         ' UNION ALL 
         SQL = SQL & " UNION ALL " & vbCrLf
@@ -259,7 +259,7 @@ Public Class FrmGBA2Voucher
             SQL = SQL & " And IsNull(P1.acpGroupNo,'') = @parGroupNo"
         End If
         If (parAcmWordNum <> Nothing) Then
-            SQL += " And  IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum),M.acmWordNum) =@parAcmWordNum"
+            SQL += " And  IsNull(IsNull(NULLIF(M.acmTopWordNum,''), NULLIF(M.acmSourWordNum,'')),M.acmWordNum) =@parAcmWordNum"
         End If
         Return SQL
     End Function
@@ -624,7 +624,7 @@ Public Class FrmGBA2Voucher
                     .Add(New SqlClient.SqlParameter("@SDate", parBDate))
                 End If
                 If parEDate <> Nothing Then
-                    parBDate = ToolsFun.WebDateFun.StrToDate(parBDate, 31)
+                    parEDate = ToolsFun.WebDateFun.StrToDate(parEDate, 31)
                     .Add(New SqlClient.SqlParameter("@EDate", parEDate))
                 End If
                 If parOulYear > 0 Then
@@ -945,7 +945,12 @@ Public Class FrmGBA2Voucher
             .CommandText += " Order By acpGroupNo Desc, " &
                             " M.acmWordNum Desc "
         End With
-        payDT = ToolsFun.MsDbFun.GetDbTable(Cmd, Nothing, Nothing, -1)
+        Try
+            payDT = ToolsFun.MsDbFun.GetDbTable(Cmd, Nothing, Nothing, -1)
+        Finally
+            Cmd.Dispose()
+            ToolsFun.MsDbFun.CloseConn(cn)
+        End Try
         Return payDT
     End Function
 
@@ -1232,7 +1237,7 @@ Public Class FrmGBA2Voucher
                     .Add(New SqlClient.SqlParameter("@SDate", parBDate))
                 End If
                 If parEDate <> Nothing Then
-                    parBDate = ToolsFun.WebDateFun.StrToDate(parBDate, 31)
+                    parEDate = ToolsFun.WebDateFun.StrToDate(parEDate, 31)
                     .Add(New SqlClient.SqlParameter("@EDate", parEDate))
                 End If
                 If parAcmWordNum <> Nothing Then

@@ -160,9 +160,8 @@ Partial Class FrmVoucher
         If parGroupNo <> Nothing Then
             StrSql &= " And IsNull(P.acpGroupNo,'') = @parGroupNo "
         End If
-        ' This filter has no NULLIF, so an empty acmTopWordNum is matched as empty here, while the
-        ' displayed acmWordNum skips over it.
-        If parAcmWordNum <> Nothing Then StrSql &= " And  IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum),M.acmWordNum) =@parAcmWordNum "
+        ' As in the acmWordNum column above, an empty top or source word number is skipped.
+        If parAcmWordNum <> Nothing Then StrSql &= " And  IsNull(IsNull(NULLIF(M.acmTopWordNum,''), NULLIF(M.acmSourWordNum,'')),M.acmWordNum) =@parAcmWordNum "
         StrSql &= " UNION ALL " & vbCrLf
         ' The settlement group key adds the settlement number; for example, payNo 15 with payNo1 2
         ' gives "_15-2". Each value falls back to the advance line's value when neither the
@@ -231,7 +230,7 @@ Partial Class FrmVoucher
         If parGroupNo <> Nothing Then
             StrSql &= " And IsNull(P1.acpGroupNo,'') = @parGroupNo "
         End If
-        If parAcmWordNum <> Nothing Then StrSql &= " And  IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum),M.acmWordNum) =@parAcmWordNum "
+        If parAcmWordNum <> Nothing Then StrSql &= " And  IsNull(IsNull(NULLIF(M.acmTopWordNum,''), NULLIF(M.acmSourWordNum,'')),M.acmWordNum) =@parAcmWordNum "
 
         Return StrSql
     End Function
@@ -813,7 +812,12 @@ Partial Class FrmVoucher
             End With
             .CommandText &= " Order By acpGroupNo Desc,  M.acmWordNum Desc "
         End With
-        dt = GetDbTable(cm, Nothing, Nothing, -1)
+        Try
+            dt = GetDbTable(cm, Nothing, Nothing, -1)
+        Finally
+            cm.Dispose()
+            CloseConn(cn)
+        End Try
 
         Return dt
     End Function
