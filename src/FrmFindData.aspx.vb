@@ -282,7 +282,7 @@ Partial Public Class FrmFindData
         If Trim(TBBDate.Text) <> "" Then strBDate = StrToDate(Server.HtmlEncode(TBBDate.Text), 0)
         If Trim(TBEDate.Text) <> "" Then strEDate = StrToDate(Server.HtmlEncode(TBEDate.Text), 0)
 
-        If DDLPlan.SelectedValue <> "" Then
+        If DDLPlan.SelectedValue.IndexOf(":") > 0 Then
             iOutYr = CInt(Server.HtmlEncode(DDLPlan.SelectedValue).Split(CChar(":"))(0))
             lsPlan = Server.HtmlEncode(DDLPlan.SelectedValue).Split(CChar(":"))(1)
         End If
@@ -298,25 +298,25 @@ Partial Public Class FrmFindData
         End If
 
         songstr = "abc=2" _
-            & "&" & "AcmYear=" & Server.HtmlEncode(DDLAcmYear.SelectedValue) _
+            & "&" & "AcmYear=" & Server.UrlEncode(DDLAcmYear.SelectedValue) _
             & "&" & "BDate=" & strBDate _
             & "&" & "EDate=" & strEDate _
             & "&" & "OulYear=" & iOutYr _
             & "&" & "OulCode=" & lsOul _
             & "&" & "PlanCode=" & lsPlan _
-            & "&" & "AccKind=" & Server.HtmlEncode(DDLAccKind.SelectedValue) _
-            & "&" & "WorkDepCode=" & Server.HtmlEncode(DDLWorkDep.SelectedValue) _
+            & "&" & "AccKind=" & Server.UrlEncode(DDLAccKind.SelectedValue) _
+            & "&" & "WorkDepCode=" & Server.UrlEncode(DDLWorkDep.SelectedValue) _
             & "&" & "WorkUserName=" & Server.UrlEncode(TBStaffName.Text) _
-            & "&" & "BgtDepCode=" & Server.HtmlEncode(DDLBgtDep.SelectedValue) _
-            & "&" & "BgtSource=" & Server.HtmlEncode(DDLBgtSource.SelectedValue) _
+            & "&" & "BgtDepCode=" & Server.UrlEncode(DDLBgtDep.SelectedValue) _
+            & "&" & "BgtSource=" & Server.UrlEncode(DDLBgtSource.SelectedValue) _
             & "&" & "BizCode=" & lsBiz _
-            & "&" & "AcmWordNum=" & Server.HtmlEncode(TBacmWordNum.Text) _
+            & "&" & "AcmWordNum=" & Server.UrlEncode(TBacmWordNum.Text) _
             & "&" & "Memo=" & Server.UrlEncode(TBMemo.Text) _
-            & "&" & "PayName=" & Server.HtmlEncode(TBPayName.Text) _
-            & "&" & "CaseNo=" & Server.HtmlEncode(TBCaseNo.Text) _
-            & "&" & "ExchNo=" & Server.HtmlEncode(TBExchNo.Text) _
-            & "&" & "ExchNoState=" & Server.HtmlEncode(DDLExchNoState.SelectedValue) _
-            & "&" & "GroupNo=" & Server.HtmlEncode(TBGroupNo.Text) _
+            & "&" & "PayName=" & Server.UrlEncode(TBPayName.Text) _
+            & "&" & "CaseNo=" & Server.UrlEncode(TBCaseNo.Text) _
+            & "&" & "ExchNo=" & Server.UrlEncode(TBExchNo.Text) _
+            & "&" & "ExchNoState=" & Server.UrlEncode(DDLExchNoState.SelectedValue) _
+            & "&" & "GroupNo=" & Server.UrlEncode(TBGroupNo.Text) _
             & "&" & "payMoney=" & Val(Replace(Server.HtmlEncode(TBPayMoney.Text), ",", ""))
 
         If (strDefTargePage & "") = "" Then

@@ -78,17 +78,16 @@ Public Class FrmGBA2Voucher
 
     ''' <summary>
     ''' Every filter is read from the query string on each call, including paging postbacks.
-    ''' Values are HTML-encoded first, so a filter containing &amp;, &lt;, &gt; or double quotes
-    ''' is matched in its encoded form (&amp; becomes &amp;amp;).
+    ''' Val turns a missing or empty year or amount into 0.
     ''' </summary>
     Private Function LoadDataSet(Optional ByVal parNewPageIndex As Integer = -1) As DataTable
-        Return Me.GetDataDT(Me.Server.HtmlEncode(Request.QueryString("AcmYear")), Me.Server.HtmlEncode(Request.QueryString("BDate")), Me.Server.HtmlEncode(Request.QueryString("EDate")) _
-                                                   , Me.Server.HtmlEncode(Request.QueryString("OulYear")), Me.Server.HtmlEncode(Request.QueryString("OulCode")), Me.Server.HtmlEncode(Request.QueryString("PlanCode")) _
-                                                   , Me.Server.HtmlEncode(Request.QueryString("AccKind")), Me.Server.HtmlEncode(Request.QueryString("WorkDepCode")), Me.Server.HtmlEncode(Request.QueryString("WorkUserName")) _
-                                                   , Me.Server.HtmlEncode(Request.QueryString("BgtDepCode")), Me.Server.HtmlEncode(Request.QueryString("BgtSource")), Me.Server.HtmlEncode(Request.QueryString("BizCode")) _
-                                                   , Me.Server.HtmlEncode(Request.QueryString("AcmWordNum")), Me.Server.HtmlEncode(Request.QueryString("Memo")), Me.Server.HtmlEncode(Request.QueryString("PayName")) _
-                                                   , Me.Server.HtmlEncode(Request.QueryString("CaseNo")), Me.Server.HtmlEncode(Request.QueryString("ExchNo")), Me.Server.HtmlEncode(Request.QueryString("ExchNoState")) _
-                                                   , Me.Server.HtmlEncode(Request.QueryString("GroupNo")), CDbl(Me.Server.HtmlEncode(Request.QueryString("payMoney"))), parNewPageIndex)
+        Return Me.GetDataDT(Val(Request.QueryString("AcmYear")), Request.QueryString("BDate"), Request.QueryString("EDate") _
+                                                   , Val(Request.QueryString("OulYear")), Request.QueryString("OulCode"), Request.QueryString("PlanCode") _
+                                                   , Request.QueryString("AccKind"), Request.QueryString("WorkDepCode"), Request.QueryString("WorkUserName") _
+                                                   , Request.QueryString("BgtDepCode"), Request.QueryString("BgtSource"), Request.QueryString("BizCode") _
+                                                   , Request.QueryString("AcmWordNum"), Request.QueryString("Memo"), Request.QueryString("PayName") _
+                                                   , Request.QueryString("CaseNo"), Request.QueryString("ExchNo"), Request.QueryString("ExchNoState") _
+                                                   , Request.QueryString("GroupNo"), Val(Request.QueryString("payMoney")), parNewPageIndex)
 
     End Function
 

@@ -67,17 +67,17 @@ Partial Class FrmVoucher
 
     Private Function LoadDataSet(Optional parNewPageIndex As Integer = -1) _
             As DataTable
-        ' CInt and CDbl turn a missing value into 0, but throw on non-numeric text. Year 0 later
-        ' falls back to the working year, while outlay year 0 and amount 0 add no filter.
-        Return GetDataDT(CInt(Request.QueryString("AcmYear")), Request.QueryString("BDate"), Request.QueryString("EDate"),
-                CInt(Request.QueryString("OulYear")), Request.QueryString("OulCode"),
+        ' Val turns a missing or empty value into 0. Year 0 later falls back to the working year,
+        ' while outlay year 0 and amount 0 add no filter.
+        Return GetDataDT(Val(Request.QueryString("AcmYear")), Request.QueryString("BDate"), Request.QueryString("EDate"),
+                Val(Request.QueryString("OulYear")), Request.QueryString("OulCode"),
                 Request.QueryString("PlanCode"), Request.QueryString("AccKind"),
                 Request.QueryString("WorkDepCode"), Request.QueryString("WorkUserName"),
                 Request.QueryString("BgtDepCode"), Request.QueryString("BgtSource"),
                 Request.QueryString("BizCode"), Request.QueryString("AcmWordNum"),
                 Request.QueryString("Memo"), Request.QueryString("PayName"), Request.QueryString("CaseNo"),
                 Request.QueryString("ExchNo"), Request.QueryString("ExchNoState"), Request.QueryString("GroupNo"),
-                               CDbl(Request.QueryString("payMoney")),
+                               Val(Request.QueryString("payMoney")),
                                parNewPageIndex)
     End Function
 

@@ -95,6 +95,12 @@ Public Class JobTests
         web.Open(src)
         Assert.Contains("/UI.Voucher.Web/" & page, web.Url)
         Assert.Equal({"A1", "A1", "A2"}, web.WordNums().OrderBy(Function(w) w))
+        ' Report flag 9 offers "all plans"; a payee name travels whole, & and all.
+        web.Open("/UI.Voucher.Web/FrmFindData.aspx?" & query & "&RptFlag=9")
+        web.PostBack(Fields("DDLPlan", "A", "TBPayName", "受款人&甲"), "BtnPrint")
+        Assert.Contains("&PlanCode=&", ReportFrameUrl(web))
+        web.Open(ReportFrameUrl(web))
+        Assert.Equal({"A60"}, web.WordNums())
     End Sub
 
     <Fact>
@@ -119,6 +125,9 @@ Public Class JobTests
         Assert.Equal("4,000", web.Text("LBPayTotal"))
         Assert.Equal("800", web.Text("LBOffsetTotal"))
         Assert.Equal("200", web.Text("LBPayBackTotal"))
+        ' Year and amount keys sent empty, as for blank fields, add no filter.
+        web.Open("/UI.Voucher.Web/FrmVoucher.aspx?AcmYear=&OulYear=&payMoney=&GroupNo=G1")
+        Assert.Equal(3, web.GridRows().Count)
     End Sub
 
     <Theory>
@@ -197,6 +206,9 @@ Public Class JobTests
         Assert.Equal("W1", WebClient.Attr(WebClient.Input(rows.Single(Function(r) r.Contains("1,000")), "TBdgAccNo"), "value"))
         Assert.Equal(1, List("FrmGBA2Voucher.aspx", "GroupNo=G1&ExchNo=W1").GridRows().Count)
         Assert.Empty(List("FrmGBA2Voucher.aspx", "GroupNo=G1&ExchNo=X1").GridRows())
+        Dim web As New WebClient
+        web.Open("/UI.Voucher.Web/FrmGBA2Voucher.aspx?AcmYear=&OulYear=&payMoney=&GroupNo=G1")
+        Assert.Equal(3, web.GridRows().Count)
         ' A settlement line pairs with its own advance line, not with one that differs in acvNo2.
         Assert.Equal(3, List("FrmGBA2Voucher.aspx", "GroupNo=G50").GridRows().Count)
     End Sub

@@ -53,3 +53,6 @@ SELECT pg_temp.advance(40, 'G40', 500, 1, 7, NULL, NULL, 0), pg_temp.settle(40, 
     pg_temp.advance(44, 'G44', 500, 1, 11, NULL, 'OLD44', 0);
 -- G50: two advance lines that differ only in acvNo2, and the settlement of the first.
 SELECT pg_temp.advance(50, 'G50', 700, 1, 12, NULL, NULL, 0), pg_temp.advance(50, 'G50', 900, 1, 12, NULL, NULL, 1), pg_temp.settle(50, 600, 100, 2, 12);
+-- G60: a payee name with an ampersand.
+SELECT pg_temp.advance(60, 'G60', 600, 1, 13, NULL, NULL, 0);
+UPDATE actMain SET acmPayName = '受款人&甲' WHERE acmNo = 60;
