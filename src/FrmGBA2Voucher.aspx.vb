@@ -974,8 +974,9 @@ Public Class FrmGBA2Voucher
     ''' <summary>
     ''' Reloads from the query string on every page change, and the total labels are not
     ''' recomputed because this is a postback. If fewer rows come back than before, the index is
-    ''' pulled back to the last page. For example, 45 rows at PageSize 20 give 45 \ 20 = 2 pages
-    ''' plus 1 for the remainder of 5, so 3 pages, and index 3 becomes 2.
+    ''' pulled back to the last page, or to the first when none are left. For example, 45 rows at
+    ''' PageSize 20 give 45 \ 20 = 2 pages plus 1 for the remainder of 5, so 3 pages, and index 3
+    ''' becomes 2.
     ''' </summary>
     Private Sub DataGrid1_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles DataGrid1.PageIndexChanged
         Me.DataGrid1.CurrentPageIndex = e.NewPageIndex
@@ -985,7 +986,7 @@ Public Class FrmGBA2Voucher
             pages += 1
         End If
         If e.NewPageIndex > pages - 1 Then
-            DataGrid1.CurrentPageIndex = pages - 1
+            DataGrid1.CurrentPageIndex = Math.Max(pages - 1, 0)
         End If
         Me.DataGrid1.DataSource = DT
         Me.DataGrid1.DataBind()

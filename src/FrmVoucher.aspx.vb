@@ -843,12 +843,12 @@ Partial Class FrmVoucher
         Dim DT As DataTable = LoadDataSet()
 
         ' The page count rounds up; for example, 45 rows with PageSize 20 gives 2 plus 1, which is
-        ' 3 pages. A requested index past the last page moves to the last one, which covers data
-        ' that shrank since the pager was drawn.
+        ' 3 pages. A requested index past the last page moves to the last one, or to the first when
+        ' no rows are left, which covers data that shrank since the pager was drawn.
         Dim vI As Integer = DT.Rows.Count \ DataGrid1.PageSize
         If DT.Rows.Count Mod DataGrid1.PageSize > 0 Then vI += 1
         If (e.NewPageIndex > vI - 1) Then
-            DataGrid1.CurrentPageIndex() = vI - 1
+            DataGrid1.CurrentPageIndex() = Math.Max(vI - 1, 0)
         End If
         DataGrid1.DataSource = DT
         DataGrid1.DataBind()

@@ -158,13 +158,30 @@ Public Class JobTests
         Assert.Equal(1, List("FrmVoucher.aspx", "GroupNo=G1&ExchNoState=1&ExchNo=X1").GridRows().Count)
     End Sub
 
-    <Fact>
-    Public Sub PagerShowsTheSecondPage()
-        Dim web = List("FrmVoucher.aspx", "GroupNo=GP")
+    ''' <summary>The postback target of the pager's link to page 2.</summary>
+    Private Shared Function PageTwo(ByVal web As WebClient) As String
+        Return Regex.Match(Net.WebUtility.HtmlDecode(web.Html), "__doPostBack\('([^']*)',''\)"">2<").Groups(1).Value
+    End Function
+
+    <Theory>
+    <InlineData("FrmVoucher.aspx")>
+    <InlineData("FrmGBA2Voucher.aspx")>
+    Public Sub PagerShowsTheSecondPage(ByVal page As String)
+        Dim web = List(page, "GroupNo=GP")
         Assert.Equal(20, web.GridRows().Count)
-        Dim target As String = Regex.Match(Net.WebUtility.HtmlDecode(web.Html), "__doPostBack\('([^']*)',''\)"">2<").Groups(1).Value
-        web.PostBack(Fields("__EVENTTARGET", target))
+        web.PostBack(Fields("__EVENTTARGET", PageTwo(web)))
         Assert.Equal(5, web.GridRows().Count)
+        ' The lines still without a number fill two pages. Another clerk numbers them all, a page
+        ' a save, before page 2 is asked for; the list then shows none.
+        web = List(page, "GroupNo=GP&ExchNoState=1")
+        Dim target As String = PageTwo(web)
+        For round As Integer = 1 To 2
+            Dim clerk = List(page, "GroupNo=GP&ExchNoState=1")
+            clerk.PostBack(clerk.GridRows().ToDictionary(Function(r) WebClient.Attr(WebClient.Input(r, "TBdgAccNo"), "name"), Function(r) "P" & round), "BtnSave")
+        Next
+        web.PostBack(Fields("__EVENTTARGET", target))
+        Assert.Empty(web.GridRows())
+        Assert.NotEqual("", WebClient.Input(web.Html, "BtnSave"))
     End Sub
 
     ''' <summary>Opens the group's list, types numbers into rows (advance line 0, settlement 1) and saves.</summary>
