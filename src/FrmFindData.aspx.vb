@@ -18,7 +18,7 @@ Partial Public Class FrmFindData
     Private strModFlag As String
     Private strRptFlag As String
     Private intDefYear As Integer, intDefMonth As Integer, strDefDepNo As String, strDefUserNo As String, strDefUserName As String, strDefDepName As String, strDefRankNo As String, strDefTeamNo As String, strDefTeamName As String, strLoginDepName As String, strLoginUserName As String, strLoginDepNo As String, strLoginUserNo As String
-    Private strDefTargePage As String
+    Private strDefTargetPage As String
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         'Put user code to initialize the page here
         intDefYear = CType(Session("Default_Year"), Integer)
@@ -34,7 +34,7 @@ Partial Public Class FrmFindData
         strLoginUserName = CType(Session("Login_UserName"), String)
         strLoginDepNo = CType(Session("Login_UnitNo"), String)
         strLoginUserNo = CType(Session("Login_UserNo"), String)
-        strDefTargePage = Request.QueryString("TargetPage")
+        strDefTargetPage = Request.QueryString("TargetPage")
 
         If Not IsPostBack Then
             TBBDate.Text = WDateToCDate(CStr(intDefYear + 1911) & "/" & "01" & "/01")
@@ -85,7 +85,7 @@ Partial Public Class FrmFindData
               , Nothing, strMaxDate, 1, ":", False, 2, Nothing, Nothing, False, False), "......", Nothing, False, True)
         End If
 
-        GetProviesPlan()
+        GetPreviousPlan()
     End Sub
 
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
@@ -98,7 +98,7 @@ Partial Public Class FrmFindData
             strtemp = DDLPlan.SelectedValue.Split(CChar(":"))
             If UBound(strtemp) = 1 Then
                 iOutYr = CInt(Val(strtemp(0)))
-                strPlanCode = CStr(strtemp(1))
+                strPlanCode = strtemp(1)
             Else
                 iOutYr = 0
                 strPlanCode = ""
@@ -114,11 +114,11 @@ Partial Public Class FrmFindData
                                                          " A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", iOutYr,
                                                                  Nothing, strPlanCode, Nothing, strMaxDate, Nothing, ":", True, Nothing, Nothing, Nothing), "......", Nothing, False, False)
         If parOulCode <> Nothing Then
-            DDLOul.SelectedIndex = WebDDListFun.FindIdx(DDLOul.Items, IIf(iOutYr = 0, CStr(intDefYear) & ":" & CStr(parOulCode), CStr(iOutYr) & ":" & CStr(parOulCode)), False)
+            DDLOul.SelectedIndex = WebDDListFun.FindIdx(DDLOul.Items, IIf(iOutYr = 0, CStr(intDefYear) & ":" & parOulCode, CStr(iOutYr) & ":" & parOulCode), False)
         End If
     End Sub
 
-    Private Sub GetProviesPlan()
+    Private Sub GetPreviousPlan()
         Dim objDT As DataTable
         Dim iRow As Integer
         Dim strSQL As String
@@ -160,7 +160,7 @@ Partial Public Class FrmFindData
                                         Optional ByVal JoinCodeFlag As String = ":") As String
         Dim strSQL As String
         '建立查詢字串
-        If SelectField <> Nothing AndAlso Not SelectField.StartsWith(CStr(",")) Then
+        If SelectField <> Nothing AndAlso Not SelectField.StartsWith(",") Then
             strSQL = "SELECT " & SelectField
         Else
             If JoinCodeFlag <> "" Then
@@ -272,7 +272,7 @@ Partial Public Class FrmFindData
     End Function
 
     Private Sub BtnPrint_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnPrint.Click
-        Dim songstr As String
+        Dim strQuery As String
         Dim iOutYr As Integer
         Dim lsPlan As String
         Dim lsOul As String
@@ -297,7 +297,7 @@ Partial Public Class FrmFindData
             lsBiz = Server.HtmlEncode(DDLBiz.SelectedValue).Split(CChar(":"))(1)
         End If
 
-        songstr = "abc=2" _
+        strQuery = "abc=2" _
             & "&" & "AcmYear=" & Server.UrlEncode(DDLAcmYear.SelectedValue) _
             & "&" & "BDate=" & strBDate _
             & "&" & "EDate=" & strEDate _
@@ -319,30 +319,30 @@ Partial Public Class FrmFindData
             & "&" & "GroupNo=" & Server.UrlEncode(TBGroupNo.Text) _
             & "&" & "payMoney=" & Val(Replace(Server.HtmlEncode(TBPayMoney.Text), ",", ""))
 
-        If (strDefTargePage & "") = "" Then
+        If (strDefTargetPage & "") = "" Then
             OpenRptInFrame("../Reports/OpenReport.aspx?_src=" _
-            & "../UI.Voucher.Web/FrmVoucher.aspx?" & songstr, "PrintDetail", Me)
+            & "../UI.Voucher.Web/FrmVoucher.aspx?" & strQuery, "PrintDetail", Me)
         Else
             OpenRptInFrame("../Reports/OpenReport.aspx?_src=" _
-            & "../UI.Voucher.Web/" & strDefTargePage & "?" & songstr, "PrintDetail", Me)
+            & "../UI.Voucher.Web/" & strDefTargetPage & "?" & strQuery, "PrintDetail", Me)
         End If
 
     End Sub
 
     Function OpenRptInFrame(ByVal parPath As String, ByVal parFrameName As String, parPage As System.Web.UI.Page)
 
-        Dim j As String = "<SCRIPT>OpenPageInFrame(); function OpenPageInFrame(){parent.frames['" &
+        Dim strScript As String = "<SCRIPT>OpenPageInFrame(); function OpenPageInFrame(){parent.frames['" &
            System.Web.HttpUtility.JavaScriptStringEncode(parFrameName) & "'].location='" & System.Web.HttpUtility.JavaScriptStringEncode(parPath) & "'; }</SCRIPT>"
-        Response.Write(j)
+        Response.Write(strScript)
     End Function
 
     Public Function OpenRptInWindows(ByVal parPath As String, Optional ByVal parFrameName As String = Nothing)
 
-        Dim j As String = "<script>" _
+        Dim strScript As String = "<script>" _
             & "window.open('OpenReport.aspx?_src=" & System.Web.HttpUtility.JavaScriptStringEncode(parPath) & "', '" & System.Web.HttpUtility.JavaScriptStringEncode(parFrameName) _
             & "','resizable=yes, scrollbars=yes, menubar=yes, toolbar=no, status=no, location=no');" _
             & "</script>"
-        Response.Write(j)
+        Response.Write(strScript)
     End Function
 
 End Class
