@@ -535,8 +535,7 @@ Public Class FrmGBA2Voucher
             parAcmYear = ToolsFun.WebDateFun.GetWorkCYear(Nothing, 0)
         End If
         Dim payDT As DataTable
-        Dim cn As New SqlClient.SqlConnection()
-        cn = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
+        Dim cn As SqlClient.SqlConnection = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
         cn.Open()
         Dim Cmd As New SqlClient.SqlCommand()
         With Cmd
@@ -725,9 +724,7 @@ Public Class FrmGBA2Voucher
             parAcmYear = ToolsFun.WebDateFun.GetWorkCYear(Nothing, 0)
         End If
         Dim payDT As DataTable
-        Dim cn As New SqlClient.SqlConnection()
-
-        cn = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
+        Dim cn As SqlClient.SqlConnection = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
         cn.Open()
         Dim Cmd As New SqlClient.SqlCommand()
         With Cmd
@@ -765,15 +762,10 @@ Public Class FrmGBA2Voucher
 
             Dim parGBAFlag As Integer = 3 ' 未依科目類別區分，連GBAActKind也取到  0=全部不分是否GBAActKind, 1=只取ActKind、2=只取GBAActKind、3=連GBAActKind也取到(但已分科目類別，如1:取出ActKind之資料並以本部科目類別分資料來取、2:取出GBAActKind(本部)之資料時)
             Dim parGBAActKind As Integer = 5 ' No. 1:公務機關、醫院 2:國營事業 3:學校 4:財團法人 5:全部
-            Dim outValue1 As String = Nothing
-            Dim outValue2 As String = Nothing
-            Dim outValue3 As String = Nothing
-            Dim outValue4 As String = Nothing
-            Dim outValue5 As String = Nothing
 
             .CommandText += DB.LSBAct.DAT.ReportFun.GetPayDetailSQL(parEDate, parBDate, parGBAFlag, parAcmYear,
                     True, True, True, True, True, Nothing, parGBAActKind, Nothing,
-                    outValue1, outValue2, outValue3, outValue4, outValue5)
+                    Nothing, Nothing, Nothing, Nothing, Nothing)
             .CommandText += " ) MyDS "
 
 
@@ -1215,8 +1207,7 @@ Public Class FrmGBA2Voucher
             parAcmYear = ToolsFun.WebDateFun.GetWorkCYear(Nothing, 0)
         End If
         Dim payDT As DataTable
-        Dim cn As New SqlClient.SqlConnection()
-        cn = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
+        Dim cn As SqlClient.SqlConnection = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
         cn.Open()
         Dim Cmd As New SqlClient.SqlCommand()
         With Cmd

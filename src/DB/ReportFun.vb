@@ -3,13 +3,13 @@ Namespace Global.DB.LSBAct.DAT
         ''' <summary>
         ''' 報支明細: the SQL of the advance (acvMoney_Kind 11) and settlement (12) lines of year
         ''' @AcmYear, paid from @SDate to @EDate ("yyyy/MM/dd") where parSDate and parEDate are given.
-        ''' PVMoney holds the advance amount and PV1Money the settlement amount. The other arguments
-        ''' are not read: no caller shows their meaning.
+        ''' PVMoney holds the advance amount and PV1Money the settlement amount. The year is bound
+        ''' by the caller as @AcmYear; parAcmYear and the other arguments are not read.
         ''' </summary>
-        Public Shared Function GetPayDetailSQL(ByVal parEDate As String, ByVal parSDate As String, ByVal parOption3 As Integer, ByVal parOption4 As Integer,
+        Public Shared Function GetPayDetailSQL(ByVal parEDate As String, ByVal parSDate As String, ByVal parGBAFlag As Integer, ByVal parAcmYear As Integer,
                                                ByVal parOption5 As Boolean, ByVal parOption6 As Boolean, ByVal parOption7 As Boolean,
                                                ByVal parOption8 As Boolean, ByVal parOption9 As Boolean, ByVal parOption10 As Object,
-                                               ByVal parOption11 As Integer, ByVal parOption12 As Object,
+                                               ByVal parGBAActKind As Integer, ByVal parOption12 As Object,
                                                ByRef parOut1 As String, ByRef parOut2 As String, ByRef parOut3 As String,
                                                ByRef parOut4 As String, ByRef parOut5 As String) As String
             Dim strCols As String = "V." & "acmYear,acmNo,acmNo1,acmNo2,acvNo,acvNo1,acvNo2,acpPayYear,acpPayNo,acvSubNo,acvMemo,acvOutlayYear,acvPlanCode,acvOutlayCode,acvAccKind,acvBgtSourceCode,acvBizCode,acvMoney".Replace(",", ",V.")
