@@ -11,12 +11,12 @@ Partial Class FrmGBA2Default
     Public PrintKind As String
     Dim strModFlag, strFrmID, strDefTargetPage As String
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim lngMenuOID As String = Request.QueryString("MenuID")
+        Dim strMnuNo As String = Request.QueryString("MenuID")
         Dim lsRes As Collections.SortedList
         ' VB treats Nothing as an empty string here, so an empty MenuID is refused as well as a
         ' missing one.
-        If lngMenuOID <> Nothing Then
-            lsRes = SysDataDT.GetMenuModeDT(lngMenuOID, Nothing)
+        If strMnuNo <> Nothing Then
+            lsRes = SysDataDT.GetMenuModeDT(strMnuNo, Nothing)
             ' Appending "" turns a missing key into an empty string, so either case is refused.
             If lsRes("PK_MnuNo") & "" = "" Then
                 WebMsgFun.Show("您沒有權限進入此單元。")

@@ -585,8 +585,7 @@ Partial Class FrmVoucher
         End If
         If parAcmYear <= 0 Then parAcmYear = GetWorkCYear(Nothing, 0)
         Dim dt As DataTable
-        Dim cn As SqlConnection = New SqlConnection '---新cn:避免其他SESSION冲突
-        cn = NewConn(Nothing, Nothing)
+        Dim cn As SqlConnection = NewConn(Nothing, Nothing) '---新cn:避免其他SESSION冲突
         cn.Open()
         Dim cm As SqlCommand = New SqlCommand
         With cm
@@ -689,8 +688,7 @@ Partial Class FrmVoucher
         End If
         If parAcmYear <= 0 Then parAcmYear = GetWorkCYear(Nothing, 0)
         Dim dt As DataTable
-        Dim cn As SqlConnection = New SqlConnection '---新cn:避免其他SESSION冲突
-        cn = NewConn(Nothing, Nothing)
+        Dim cn As SqlConnection = NewConn(Nothing, Nothing) '---新cn:避免其他SESSION冲突
         cn.Open()
         Dim cm As SqlCommand = New SqlCommand
         With cm
@@ -837,7 +835,7 @@ Partial Class FrmVoucher
     End Sub
 
     Private Sub DataGrid1_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles DataGrid1.PageIndexChanged
-        DataGrid1.CurrentPageIndex() = e.NewPageIndex
+        DataGrid1.CurrentPageIndex = e.NewPageIndex
         ' The data is reloaded from the query string on every page change. The totals are not
         ' recomputed, because this is a postback.
         Dim DT As DataTable = LoadDataSet()
@@ -845,10 +843,10 @@ Partial Class FrmVoucher
         ' The page count rounds up; for example, 45 rows with PageSize 20 gives 2 plus 1, which is
         ' 3 pages. A requested index past the last page moves to the last one, or to the first when
         ' no rows are left, which covers data that shrank since the pager was drawn.
-        Dim vI As Integer = DT.Rows.Count \ DataGrid1.PageSize
-        If DT.Rows.Count Mod DataGrid1.PageSize > 0 Then vI += 1
-        If (e.NewPageIndex > vI - 1) Then
-            DataGrid1.CurrentPageIndex() = Math.Max(vI - 1, 0)
+        Dim vPageCount As Integer = DT.Rows.Count \ DataGrid1.PageSize
+        If DT.Rows.Count Mod DataGrid1.PageSize > 0 Then vPageCount += 1
+        If (e.NewPageIndex > vPageCount - 1) Then
+            DataGrid1.CurrentPageIndex = Math.Max(vPageCount - 1, 0)
         End If
         DataGrid1.DataSource = DT
         DataGrid1.DataBind()
@@ -1035,8 +1033,7 @@ Partial Class FrmVoucher
         End If
         If parAcmYear <= 0 Then parAcmYear = GetWorkCYear(Nothing, 0)
         Dim dt As DataTable
-        Dim cn As SqlConnection = New SqlConnection '---新cn:避免其他SESSION冲突
-        cn = NewConn(Nothing, Nothing)
+        Dim cn As SqlConnection = NewConn(Nothing, Nothing) '---新cn:避免其他SESSION冲突
         cn.Open()
         Dim cm As SqlCommand = New SqlCommand
         With cm
